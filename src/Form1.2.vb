@@ -344,4 +344,13 @@ Partial Public Class Form1
     End Sub
 
 
+    ''' <summary>
+    ''' Printer code mImp gives its printer name; an unknown code leaves the name empty.
+    ''' </summary>
+    Private Sub Leer_Impresora()
+        mNomImp = ""
+        datImp = Leer_Tabla("SELECT * FROM PdvImp WHERE PdvImp_Cve = @p0", mImp)
+        If datImp.Rows.Count > 0 Then mNomImp = datImp.Rows(0)("PdvImp_Nom").ToString.Trim
+    End Sub
+
 End Class

@@ -245,4 +245,73 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Fills tabCdx from strCdx on cnnBDCdx, which the caller keeps open. davCdx is its view.
+    ''' </summary>
+    Private Sub Exhibir_Nota()
+        Try
+            dasCdx.Clear()
+            dapCdx.SelectCommand = New SqlClient.SqlCommand(strCdx, cnnBDCdx)
+            dapCdx.Fill(dasCdx, "tabCdx")
+            davCdx = dasCdx.Tables("tabCdx").DefaultView
+        Catch ex As Exception
+            strMsgLog = "ERROR Exhibir_Nota - " & ex.Message.ToString
+            Grabar_ErrLog()
+        Finally
+            dapCdx.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Empties the note view and keeps its columns, so rows can be copied back into it.
+    ''' </summary>
+    Private Sub Inicializar_VistaNota()
+        davCdx.Table.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' Position mPos gives its flags, its company name and the printer of its bills. With no such
+    ''' position every flag is off and the bill goes to the default printer.
+    ''' </summary>
+    Private Sub Leer_Pos()
+        mVecPos = StrDup(100, "0")
+        strNomComPos = ""
+        mNomImpNot = ""
+        datPos = Leer_Tabla("SELECT * FROM PdvPos WHERE PdvPos_Cve = @p0", mPos)
+        If datPos.Rows.Count > 0 Then
+            mVecPos = datPos.Rows(0)("PdvPos_Vec").ToString
+            strNomComPos = datPos.Rows(0)("PdvPos_NomCom").ToString.Trim
+            mNomImpNot = datPos.Rows(0)("PdvPos_ImpNot").ToString.Trim
+        End If
+    End Sub
+
+    Private Sub Leer_Suc()
+        datPos = Leer_Tabla("SELECT * FROM PdvSuc")
+        If datPos.Rows.Count > 0 Then
+            mSuc = datPos.Rows(0)("PdvSuc_Cve").ToString.Trim
+            mNomSuc = datPos.Rows(0)("PdvSuc_Nom").ToString.Trim
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' General parameters: flags (tip percentages at 13 to 22), exchange rate, tax rate,
+    ''' consolidated printing and the tip captions.
+    ''' </summary>
+    Private Sub Leer_Prm()
+        datPdv = Leer_Tabla("SELECT * FROM PdvPrm")
+        If datPdv.Rows.Count > 0 Then
+            With datPdv.Rows(0)
+                mVecPdv = .Item("PdvPrm_Vec").ToString
+                mdecTc = .Item("PdvPrm_Tc")
+                mPorIva = .Item("PdvPrm_PorIva")
+                mImpCons = .Item("PdvPrm_ImpCons")
+                mPs1 = .Item("PdvPrm_Ps1").ToString.Trim
+                mPs2 = .Item("PdvPrm_Ps2").ToString.Trim
+                mPs3 = .Item("PdvPrm_Ps3").ToString.Trim
+                mPs4 = .Item("PdvPrm_Ps4").ToString.Trim
+                mPs5 = .Item("PdvPrm_Ps5").ToString.Trim
+            End With
+        End If
+    End Sub
+
 End Class

@@ -950,6 +950,84 @@ Partial Public Class Form1
 
     End Sub
 
+    ''' <summary>
+    ''' Client mCli gives the client fields and davCli. An unknown client leaves them empty.
+    ''' </summary>
+    Private Sub Leer_Cliente()
+        Inicializar_CamposCliente()
+        davCli = Leer_Tabla("SELECT * FROM vwCli WHERE aCve = @p0", mCli).DefaultView
+        If davCli.Count > 0 Then
+            strNomCli = davCli(0)("aNom").ToString.Trim
+            strDomCli = davCli(0)("aDom").ToString.Trim
+            strColCli = davCli(0)("aCol").ToString.Trim
+            strCiuCli = davCli(0)("aCiu").ToString.Trim
+            strCpCli = davCli(0)("aCp").ToString.Trim
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Clears the client fields and leaves davCli empty with its columns.
+    ''' </summary>
+    Private Sub Inicializar_CamposCliente()
+        strNomCli = "" : strDomCli = "" : strColCli = "" : strCiuCli = "" : strCpCli = ""
+        davCli = Leer_Tabla("SELECT * FROM vwCli WHERE aCve = @p0", "").DefaultView
+    End Sub
+
+    ''' <summary>
+    ''' The bill's client block gets one row even without a client.
+    ''' </summary>
+    Private Sub Cargar_DatosCliente()
+        Try
+            Dim drvCli As DataRowView = davCli.AddNew
+            drvCli.BeginEdit()
+            drvCli("aCve") = mCli
+            drvCli("aNom") = strNomCli
+            drvCli("aDom") = strDomCli
+            drvCli("aCol") = strColCli
+            drvCli("aCiu") = strCiuCli
+            drvCli("aCp") = strCpCli
+            drvCli.EndEdit()
+        Catch ex As Exception
+            strMsgLog = "ERROR Cargar_DatosCliente - " & ex.Message.ToString
+            Grabar_ErrLog()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Dollar payments (PLU 91102) show their amount in dollars, aImp / aTca, as Leer_NotaPagos
+    ''' does. A zero or missing rate leaves it blank.
+    ''' </summary>
+    Private Sub Verificar_Dls()
+        For intD1 = 0 To davCdx2.Count - 1
+            If davCdx2(intD1)("aPlu").ToString = "91102" Then
+                Try
+                    decDlsX = CDec(davCdx2(intD1)("aImp")) / CDec(davCdx2(intD1)("aTca"))
+                Catch ex As Exception
+                    decDlsX = 0
+                End Try
+                davCdx2(intD1)("aDls") = If(decDlsX > 0, Format(decDlsX, "##0.00"), "")
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Runs strFol, which gives the account its folio; intFolio is the folio returned.
+    ''' </summary>
+    Private Sub Genera_Folio()
+        Try
+            cnnBDFol.ConnectionString = modstrcnnBDPdv
+            cnnBDFol.Open()
+            cmdFol = New SqlCommand(strFol, cnnBDFol)
+            intFolio = CInt(cmdFol.ExecuteScalar())
+        Catch ex As Exception
+            strMsgLog = "ERROR Genera_Folio - " & ex.Message.ToString
+            Grabar_ErrLog()
+        Finally
+            cnnBDFol.Close()
+            cnnBDFol.Dispose()
+        End Try
+    End Sub
+
 #End Region
 
 End Class

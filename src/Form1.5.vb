@@ -440,6 +440,38 @@ Partial Public Class Form1
         bitmap.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", ImageFormat.Png)
     End Sub
 
+    ''' <summary>
+    ''' Writes the W code as a QR image to CodBarW.jpg; an empty code only removes the old image.
+    ''' </summary>
+    Sub Crear_QrImageW(ByVal str As String)
+        Try
+            Kill(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBarW.jpg")
+        Catch ex As Exception
+        End Try
+        If str = "" Then Return
+        Dim barcodeWriter As New BarcodeWriter
+        barcodeWriter.Format = ZXing.BarcodeFormat.QR_CODE
+        barcodeWriter.Options.Height = 150
+        barcodeWriter.Options.Width = 150
+        barcodeWriter.Write(str).Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBarW.jpg", ImageFormat.Png)
+    End Sub
+
+    ''' <summary>
+    ''' mdatCodBarW gets the columns of the barcode view and, when CodBarW.jpg exists, one row
+    ''' with its bytes, as Cargar_Imagen does for davCodBar.
+    ''' </summary>
+    Private Sub Carga_CodBarW()
+        Try
+            mdatCodBarW = dasCodBar.Tables("tabCodBar").Clone()
+            If File.Exists(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBarW.jpg") Then
+                mdatCodBarW.Rows.Add("1", File.ReadAllBytes(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBarW.jpg"))
+            End If
+        Catch ex As Exception
+            strMsgLog = "ERROR Carga_CodBarW - " & ex.Message.ToString
+            Grabar_ErrLog()
+        End Try
+    End Sub
+
     Private Sub Eliminar_Plu887()
         ' Elimina los plu's 887 de los tickets de pago
         Try

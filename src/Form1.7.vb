@@ -437,6 +437,105 @@ Partial Public Class Form1
             cnnBDCta.Dispose()
         End Try
     End Sub
+    ''' <summary>
+    ''' Points balance of the loyalty card mTarjPun; an unknown card has none.
+    ''' </summary>
+    Private Sub Leer_TarjetaPuntos()
+        mdecSalPunt = 0
+        datCer = Leer_Tabla("SELECT * FROM PdvTar WHERE PdvTar_Cve = @p0", mTarjPun)
+        If datCer.Rows.Count > 0 Then mdecSalPunt = datCer.Rows(0)("PdvTar_Pun")
+    End Sub
+
+    ''' <summary>
+    ''' The share of a sale that the card earns in points.
+    ''' </summary>
+    Private Sub Leer_Porc()
+        decPorTab = 0
+        datCer = Leer_Tabla("SELECT PdvPrm_PorPun FROM PdvPrm")
+        If datCer.Rows.Count > 0 Then decPorTab = datCer.Rows(0)("PdvPrm_PorPun")
+    End Sub
+
+    ''' <summary>
+    ''' The printed quantity, unit price and extension of the current row.
+    ''' </summary>
+    Private Sub Asignar_ValoresString()
+        strCan = Format(decCanX, "##0")
+        strUniX = Format(decUniX, "#,##0.00")
+        strExtX = Format(decExtX, "#,##0.00")
+    End Sub
+
+    ''' <summary>
+    ''' After a combo header (item flag 22) a priced row belongs to the combo only as a modifier
+    ''' (aMod "1"); any other row ends the combo with intRes 0.
+    ''' </summary>
+    Private Sub Obtener_intRes()
+        If strModX = "1" Then intRes = 1 Else intRes = 0
+    End Sub
+
+    ''' <summary>
+    ''' Adds the current row to davCdx, with the columns that Registrar_NuevoCardex copies.
+    ''' </summary>
+    Private Sub Asignar_Grid()
+        Try
+            Dim drvCdx As DataRowView = davCdx.AddNew
+            drvCdx.BeginEdit()
+            drvCdx("aCan2") = strCan
+            drvCdx("aNomL") = strNomLX
+            drvCdx("aExt2") = strExtX
+            drvCdx("aStaEnv") = strStaEnvX
+            drvCdx("aHor") = strHorX
+            drvCdx("aPlu") = strPluX
+            drvCdx("aVod") = strVodX
+            drvCdx("aMotCanc") = strMotCancX
+            drvCdx("aGteCanc") = strGteCX
+            drvCdx("aHorCanc") = strHorCX
+            drvCdx("aUni2") = strUniX
+            drvCdx("aNot") = strNotX
+            drvCdx("aLoc") = strLocX
+            drvCdx("aPos") = strPosX
+            drvCdx("aAbr") = strMeaX
+            drvCdx("aMeo") = strMeoX
+            drvCdx("aPtr") = mPtr
+            drvCdx("aCan") = decCanX
+            drvCdx("aUni") = decUniX
+            drvCdx("aExt") = decExtX
+            drvCdx("aNomC") = strNomCX
+            drvCdx("aDls") = ""
+            drvCdx("aMod") = strModX
+            drvCdx("aImp") = ""
+            drvCdx("aNomImp") = ""
+            drvCdx("aStaMod") = ""
+            drvCdx("aReo") = strReoX
+            drvCdx("aTabPre") = ""
+            drvCdx("aVec") = mVecPlu
+            drvCdx("aVodImp") = strVodImp
+            drvCdx("aPro") = decDifMac
+            drvCdx("aSku") = strCveSku
+            drvCdx("aNumVen") = strNumVen
+            drvCdx("aBono") = decBono
+            drvCdx("aImp2") = ""
+            drvCdx("aCve") = intPtrX
+            drvCdx("aIva2") = decIvaX
+            drvCdx("aTabIva") = strTabIva
+            drvCdx.EndEdit()
+        Catch ex As Exception
+            strMsgLog = "ERROR Asignar_Grid - " & ex.Message.ToString
+            Grabar_ErrLog()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Total of the loaded note, extension plus tax of the rows not voided.
+    ''' </summary>
+    Private Sub Calcular_TotalNota()
+        decTotTot = 0
+        For intI = 0 To davCdx.Count - 1
+            If davCdx(intI)("aVod").ToString <> "V" Then
+                decTotTot = decTotTot + davCdx(intI)("aExt") + davCdx(intI)("aIva2")
+            End If
+        Next
+        decTotCta = decTotTot
+    End Sub
     '====================================================================================================
     '====================================================================================================
 End Class

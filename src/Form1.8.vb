@@ -558,4 +558,17 @@ Partial Public Class Form1
         End If
     End Sub
 
+    Private Sub Exhibir_Pagos()
+        Try
+            dasCdx2.Clear()
+            dapCdx2.SelectCommand = New SqlCommand(strCdx2, cnnBDCdx2)
+            dapCdx2.Fill(dasCdx2, "tabCdx2")
+            davCdx2 = dasCdx2.Tables("tabCdx2").DefaultView
+        Catch ex As Exception
+            MessageBox.Show(ex.Message.ToString)
+        Finally
+            dapCdx2.Dispose()
+        End Try
+    End Sub
+
 End Class

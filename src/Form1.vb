@@ -28,16 +28,16 @@ Partial Public Class Form1
     ''' A SqlConnection without MARS allows only one open SqlDataReader at a time, so readers that
     ''' must stay open together each need their own connection from this list.
     ''' </summary>
-    Dim cnnBDPdv, cnnBDImp, cnnBDRef, cnnBDCdx, cnnBDCta, cnnBDCta3, cnnBDPlu, cnnBDFol, cnnBDCli, cnnBDSum, cnnBDUno, cnnBDPos, cnnBDTab, cnnBDTpo, cnnBDCdxT, cnnBDDsc, cnnBDFir, cnnBDPro, cnnBDProSug, cnnBDTkn, cnnBDCodBar, cnnBDIva2, cnnBDCdx3, cnnBDNot, cnnBDNot0, cnnBDMsg, cnnBDCdx2, cnnBDCer, cnnBDEmp, cnnBDPrg, cnnBDEnv, cnnBDTip, cnnBDPag, cnnBDCla, cnnBDTcr, cnnBDSalCer, cnnBDPun As SqlConnection
+    Dim cnnBDPdv, cnnBDImp, cnnBDRef, cnnBDCdx, cnnBDCta, cnnBDCta3, cnnBDPlu, cnnBDFol, cnnBDCli, cnnBDSum, cnnBDUno, cnnBDPos, cnnBDTab, cnnBDTpo, cnnBDCdxT, cnnBDDsc, cnnBDFir, cnnBDPro, cnnBDProSug, cnnBDTkn, cnnBDCodBar, cnnBDIva2, cnnBDCdx3, cnnBDNot, cnnBDNot0, cnnBDMsg, cnnBDCdx2, cnnBDCer, cnnBDEmp, cnnBDPrg, cnnBDEnv, cnnBDTip, cnnBDPag, cnnBDCla, cnnBDTcr, cnnBDSalCer, cnnBDPun As New SqlConnection
     Dim cmdFol As SqlCommand
-    Dim dapPdv, dapCdxT, dapPos, dapCli, dapUno, dapImp, dapCdx, dapPlu, dapCta, dapNot, dapNot0, dapRef, dapTpo, dapTip, dapEmp, dapSum, dapCdx2, dapMsg, dapPrg, dapEnv, dapProSug, dapDsc, dapCodBar, dapFir, dapPro, dapTkn, dapCdx3, dapIva2, dapTab, dapCer, dapIva, dapPag, dapTcr, dapCla, dapSalcer, dapSalPun As SqlDataAdapter
+    Dim dapPdv, dapCdxT, dapPos, dapCli, dapUno, dapImp, dapCdx, dapPlu, dapCta, dapNot, dapNot0, dapRef, dapTpo, dapTip, dapEmp, dapSum, dapCdx2, dapMsg, dapPrg, dapEnv, dapProSug, dapDsc, dapCodBar, dapFir, dapPro, dapTkn, dapCdx3, dapIva2, dapTab, dapCer, dapIva, dapPag, dapTcr, dapCla, dapSalcer, dapSalPun As New SqlDataAdapter
     Dim cmdPdv, cmdCdxT, cmdPos, cmdCli, cmdImp, cmdCdx, cmdPlu, cmdCta, cmdNot, cmdNot0, cmdRef, cmdTpo, cmdTip, cmdEmp, cmdSum, cmdCdx2, cmdMsg, cmdPrg, cmdEnv, cmdProSug, cmdDsc, cmdCodBar, cmdFir, cmdPro, cmdTkn, cmdCdx3, cmdIva2, cmdTab, cmdCer, cmdIva, cmdPag, cmdTcr, cmdCla, cmdSalcer, cmdSalPun As SqlCommand
     ''' <summary>
     ''' Each open reader keeps its connection busy until the reader is closed. Another command on
     ''' that connection fails while the reader is open.
     ''' </summary>
     Dim darPdv, darCdxT, darPos, darCli, darImp, darCdx, darPlu, darCta, darNot, darNot0, darRef, darSum, darCdx2, darMsg, darPrg, darEnv, darProSug, darDsc, darCodBar, darFir, darPro, darTkn, darCdx3, darIva2, darTab, darCer, darIva, darPag, darTcr, darCla, darSalcer, darSalPun As SqlDataReader
-    Dim dasPdv, dasCdxT, dasPos, dasCli, dasUno, dasTpo, dasTip, dasEmp, dasImp, dasCdx, dasPlu, dasCta, dasNot, dasNot0, dasRef, dasCdx2, dasMsg, dasPrg, dasEnv, dasProSug, dasDsc, dasCodBar, dasFir, dasPro, dasTkn, dasCdx3, dasIva2, dasTab, dasCer, dasIva, dasPag, dasTcr, dasCla, dasSalcer, dasSalPun As DataSet
+    Dim dasPdv, dasCdxT, dasPos, dasCli, dasUno, dasTpo, dasTip, dasEmp, dasImp, dasCdx, dasPlu, dasCta, dasNot, dasNot0, dasRef, dasCdx2, dasMsg, dasPrg, dasEnv, dasProSug, dasDsc, dasCodBar, dasFir, dasPro, dasTkn, dasCdx3, dasIva2, dasTab, dasCer, dasIva, dasPag, dasTcr, dasCla, dasSalcer, dasSalPun As New DataSet
     Dim davPdv, davCdxT, davPos, davCli, davUno, davImp, davCdx, davPlu, davCta, davNot, davNot0, davRef, davTpo, davTip, davEmp, davCdx2, davMsg, davPrg, davEnv, davProSug, davDsc, davCodBar, davFir, davPro, davTkn, davCdx3, davIva2, davTab, davCer, davIva, davPag, davTcr, davCla, davSalcer, davSalPun As DataView
     Dim datPdv, datCdxT, datPos, datCli, datImp, datCdx, datPlu, datCta, datNot, datNot0, datRef, datCdx2, datMsg, datPrg, datEnv, datProSug, datDsc, datCodBar, datFir, datPro, datTkn, datCdx3, datIva2, datTab, datCer, datIva, datPag, datTcr, datCla, datSalcer, datSalPun As DataTable
     ''' <summary>
@@ -120,5 +120,52 @@ Partial Public Class Form1
     Dim datFecImp As DateTime
 
 #End Region
+
+    Private Sub Form1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        modSvrSql = My.Settings.SvrSql & "," & My.Settings.PtoSql
+        modstrBDPdv = My.Settings.BDPdv
+        modPswSql = My.Settings.PswSql
+        modstrcnnBDPdv = "Data Source=" & modSvrSql & ";Initial Catalog=" & modstrBDPdv & ";User ID=sa;Password=" & modPswSql
+        Leer_DatGrl()
+        davEmp = Leer_Tabla("SELECT * FROM vwEmp").DefaultView
+        davCat = Leer_Tabla("SELECT * FROM vwPlu").DefaultView
+        ReDim decTotSup(9), decTotCla(10), bolStaAcuPun(99)
+        claImpTxt = New claseImporteAtexto
+        Timer1.Start()
+    End Sub
+
+    ''' <summary>
+    ''' The timer stays stopped while the pending bills print, so ticks never overlap.
+    ''' </summary>
+    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer1.Tick
+        Timer1.Stop()
+        Imprimir_Notas()
+        Timer1.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Fills a table from strSql on its own connection. The values are passed as @p0, @p1, ...
+    ''' A failure is logged and gives an empty table.
+    ''' </summary>
+    Private Function Leer_Tabla(ByVal strSql As String, ByVal ParamArray valores() As Object) As DataTable
+        Dim datUno As New DataTable
+        Try
+            cnnBDUno.ConnectionString = modstrcnnBDPdv
+            cnnBDUno.Open()
+            dapUno.SelectCommand = New SqlCommand(strSql, cnnBDUno)
+            For intP As Integer = 0 To valores.Length - 1
+                dapUno.SelectCommand.Parameters.AddWithValue("@p" & intP, valores(intP))
+            Next
+            dapUno.Fill(datUno)
+        Catch ex As Exception
+            strMsgLog = "ERROR Leer_Tabla - " & ex.Message.ToString
+            Grabar_ErrLog()
+        Finally
+            dapUno.Dispose()
+            cnnBDUno.Close()
+            cnnBDUno.Dispose()
+        End Try
+        Return datUno
+    End Function
 
 End Class

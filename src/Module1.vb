@@ -102,4 +102,19 @@ Module Module1
     '------------------------------------------------------------------------------
     '------------------------------------------------------------------------------
 
+    ''' <summary>
+    ''' The value as a SQL literal: in quotes, inner quotes doubled, numbers with a decimal point.
+    ''' </summary>
+    Public Function PreparaStr(ByVal valor As Object) As String
+        Return "'" & Convert.ToString(valor, Globalization.CultureInfo.InvariantCulture).Replace("'", "''") & "'"
+    End Function
+
+    ''' <summary>
+    ''' Adds a copy of the view's visible rows to the report's data under strNom. A view that was
+    ''' never loaded adds nothing.
+    ''' </summary>
+    Public Sub Agregar_Vista(ByVal dasRep As DataSet, ByVal dav As DataView, ByVal strNom As String)
+        If dav IsNot Nothing AndAlso dav.Table IsNot Nothing Then dasRep.Tables.Add(dav.ToTable(strNom))
+    End Sub
+
 End Module
