@@ -325,8 +325,8 @@ Partial Public Class Form1
             cmdCta = New SqlCommand(strCta, cnnBDCta)
             dapCta.SelectCommand = New SqlCommand(strCta, cnnBDCta)
             darCta = cmdCta.ExecuteReader()
-            ' Fields are read by ordinal (4, 5, 6, 9, 20, 36, 39), so the PdvCta column order must
-            ' not change.
+            ' Fields are read by ordinal (4, 5, 6, 9, 20, 36, 39, 40), so the PdvCta column order
+            ' must not change.
             If darCta.HasRows AndAlso darCta.Read() Then
                 Try
                     mCta = darCta.GetString(4).ToString
@@ -366,6 +366,12 @@ Partial Public Class Form1
                     mNumNota = darCta.GetString(39).Trim
                 Catch ex As Exception
                     mNumNota = "1"
+                End Try
+                ' The account's folio, 0 until its first print.
+                Try
+                    mImpNot = darCta.GetInt32(40)
+                Catch ex As Exception
+                    mImpNot = 0
                 End Try
             End If
         Catch ex As Exception
