@@ -432,8 +432,29 @@ Partial Public Class Form1
 
     End Sub
 
+    ''' <summary>
+    ''' Narrows davCdx to the note, then spreads the note's discount over it: decPorDsc is the
+    ''' discount over subtotal plus tax, decTotDscCalc the subtotal's share of it (flag 38).
+    ''' </summary>
     Private Sub Boton_Total()
 
+        Filtrar_PorNota()
+
+        Calcular_DscProp()
+
+        Calcular_Plus()
+
+        Try
+
+            decPorDsc = decTotDsc / (mdecSub + mdecIva)
+
+        Catch ex As Exception
+
+            decPorDsc = 0
+
+        End Try
+
+        decTotDscCalc = Math.Round(mdecSub * decPorDsc, 2)
 
     End Sub
 

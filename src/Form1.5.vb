@@ -329,12 +329,12 @@ Partial Public Class Form1
         bolBascula = False
         For intI = 0 To davCdx.Count - 1
             Try
-                strNomLX = davCdx(intI)("NomL")
+                strNomLX = davCdx(intI)("aNomL")
             Catch ex As Exception
                 strNomLX = ""
             End Try
             Try
-                strVecPlu = davCdx(intI)("Vec")
+                strVecPlu = davCdx(intI)("aVec")
             Catch exx As Exception
                 strVecPlu = StrDup(200, "0")
             End Try
@@ -343,7 +343,7 @@ Partial Public Class Form1
             ' characters gives an empty Mid, so neither can match the first test.
             If Mid(strVecPlu, 10, 1) = "1" Or Mid(strCveSkuOri, 1, 1) = "2" Then
                 Try
-                    davCdx(intI)("Canx") = 0
+                    davCdx(intI)("aCan") = 0
                 Catch exe As Exception
                 End Try
                 bolBascula = True

@@ -391,9 +391,9 @@ Partial Public Class Form1
                  "WHERE PdvCdx_Cve = " & PreparaStr(CStr(intPtrX))
         dapCta.UpdateCommand = New SqlCommand(strCta, cnnBDCta)
         strDatos = strCta
-        ' The statement runs from strDatos. The UpdateCommand assigned above is not what executes
-        ' it.
-        Call Actualiza_datos()
+        ' The statement runs from strDatos on cnnBDCta, which Imprimir_Notas keeps open. The
+        ' UpdateCommand assigned above is not what executes it.
+        Call Actualiza_datosCta2()
     End Sub
     Private Sub Actualizar_PluTiempo2()
         Verificar_strNomCx()
@@ -403,7 +403,7 @@ Partial Public Class Form1
                  "WHERE PdvCdx_Cve = " & PreparaStr(CStr(intPtrX))
         dapCta.UpdateCommand = New SqlCommand(strCta, cnnBDCta)
         strDatos = strCta
-        Call Actualiza_datos()
+        Call Actualiza_datosCta2()
     End Sub
     ''' <summary>
     ''' Only names longer than 40 characters are trimmed and cut to 40. Shorter names are kept as

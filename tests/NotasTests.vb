@@ -107,4 +107,58 @@ Public Class NotasTests
         Assert.Equal(1, CInt(p.Ejecutar("SELECT COUNT(*) FROM PdvTkn WHERE PdvTkn_Cta = 'Mesa 7'")))
     End Sub
 
+    <Fact>
+    Public Sub Empleado_con_bandera_59_imprime_cada_cuenta_nueva_una_sola_vez()
+        p.Posicion("P8")
+        Dim primera As Integer = p.Cuenta("Mesa 8")
+        p.Pedir(primera, "P8", "E59")
+        p.Esperar("P8", "Mesa 8")
+        p.Pedir(p.Cuenta("Mesa 9"), "P8", "E59")
+        p.Esperar("P8", "Mesa 9")
+        Dim impresas As Integer = p.Notas("P8", "Mesa 8").Count
+        p.Pedir(primera, "P8", "E59")
+        p.Pedir(p.Cuenta("Mesa 10"), "P8", "E59")
+        p.Esperar("P8", "Mesa 10")
+        Assert.Equal(impresas, p.Notas("P8", "Mesa 8").Count)
+    End Sub
+
+    <Fact>
+    Public Sub Descuento_con_bandera_38_da_el_mismo_total()
+        p.Posicion("P9")
+        p.Ejecutar("UPDATE PdvPrm SET PdvPrm_Vec = overlay(PdvPrm_Vec placing '1' from 38 for 1)")
+        Try
+            p.Pedir(p.Cuenta("Mesa 11"), "P9")
+            Dim nota As String = p.Esperar("P9", "Mesa 11")
+            Assert.Contains("Iva: 18.00" & vbLf, nota)
+            Assert.Contains("Total: 130.50" & vbLf, nota)
+        Finally
+            p.Ejecutar("UPDATE PdvPrm SET PdvPrm_Vec = overlay(PdvPrm_Vec placing '0' from 38 for 1)")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Linea_de_bascula_imprime_cantidad_cero()
+        p.Posicion("P10")
+        Dim ptr As Integer = p.Cuenta("Mesa 12", lineas:=False)
+        p.Linea(ptr, "20001", "Queso", 1.25D, 80, 0, "2000123")
+        p.Pedir(ptr, "P10")
+        Assert.Contains("| acan=0 |", p.Esperar("P10", "Mesa 12"))
+    End Sub
+
+    <Fact>
+    Public Sub Articulo_por_tiempo_se_cobra_y_no_detiene_la_siguiente_solicitud()
+        p.Posicion("P11")
+        p.Ejecutar("INSERT INTO PdvPlu (PdvPlu_Cve, PdvPlu_NomL, PdvPlu_NomC, PdvPlu_Vec, PdvPlu_Pre1, PdvPlu_Pre2, PdvPlu_Pre3) " &
+                   "VALUES ('30001', 'Mesa de billar', 'Billar', @p0, 50, 60, 1)", Programa.Vector(25))
+        Dim billar As Integer = p.Cuenta("Mesa 13", lineas:=False)
+        p.Linea(billar, "30001", "Billar", 1, 0, 0)
+        p.Ejecutar("UPDATE PdvCdx SET PdvCdx_Fec = now() - interval '75 minutes' WHERE PdvCdx_Ptr = @p0", billar)
+        Dim siguiente As Integer = p.Cuenta("Mesa 14")
+        p.Ejecutar("INSERT INTO PdvImpTab (PdvImpTab_Ptr, PdvImpTab_Not, PdvImpTab_Pos, PdvImpTab_Emp) VALUES (@p0, '1', 'P11', 'E01'), (@p1, '1', 'P11', 'E01')", billar, siguiente)
+        Assert.Contains("Total: 130.50" & vbLf, p.Esperar("P11", "Mesa 14"))
+        ' 50 for the first 60 minutes, then 1 a minute.
+        Assert.InRange(CDec(p.Ejecutar("SELECT PdvCdx_Uni FROM PdvCdx WHERE PdvCdx_Ptr = @p0", billar)), 65D, 66D)
+        Assert.Equal(0, CInt(p.Ejecutar("SELECT COUNT(*) FROM PdvCta WHERE PdvCta_Con IN (@p0, @p1) AND PdvCta_FecImp IS NULL", billar, siguiente)))
+    End Sub
+
 End Class
