@@ -975,9 +975,10 @@ Partial Public Class Form1
     ''' Client mCli gives the client fields and davCli. An unknown client leaves them empty.
     ''' </summary>
     Private Sub Leer_Cliente()
-        Inicializar_CamposCliente()
         davCli = Leer_Tabla("SELECT * FROM vwCli WHERE aCve = @p0", mCli).DefaultView
-        If davCli.Count > 0 Then
+        If davCli.Count = 0 Then
+            Inicializar_CamposCliente()
+        Else
             strNomCli = davCli(0)("aNom").ToString.Trim
             strDomCli = davCli(0)("aDom").ToString.Trim
             strColCli = davCli(0)("aCol").ToString.Trim
