@@ -182,6 +182,7 @@ Partial Public Class Form1
                     Try : mNumNota = CStr(davNot0(intC0)("aNot")) : Catch ex As Exception : mNumNota = "1" : End Try
                     ' A null position makes Trim throw, which leaves the position empty.
                     Try : mPos = CStr(davNot0(intC0)("aPos").Trim) : Catch ex As Exception : mPos = "" : End Try
+                    Leer_DatGrl()
                     Leer_Pos()
                     Leer_Suc()
                     ' When the second character of the position flags is '1', the company name is

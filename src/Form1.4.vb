@@ -351,6 +351,7 @@ Partial Public Class Form1
 
                     Verifica_CantUno()
 
+                    bolDupDeb = False
                     If Mid(mVecPos, 79, 1) = "1" Then
 
                         bolDupDeb = True

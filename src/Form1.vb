@@ -126,7 +126,6 @@ Partial Public Class Form1
         modstrBDPdv = My.Settings.BDPdv
         modPswSql = My.Settings.PswSql
         modstrcnnBDPdv = "Data Source=" & modSvrSql & ";Initial Catalog=" & modstrBDPdv & ";User ID=sa;Password=" & modPswSql
-        Leer_DatGrl()
         davEmp = Leer_Tabla("SELECT * FROM vwEmp").DefaultView
         davCat = Leer_Tabla("SELECT * FROM vwPlu").DefaultView
         ReDim decTotSup(9), decTotCla(10), bolStaAcuPun(99)

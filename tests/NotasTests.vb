@@ -61,10 +61,28 @@ Public Class NotasTests
     End Sub
 
     <Fact>
-    Public Sub Bandera_79_imprime_una_copia()
+    Public Sub Bandera_79_imprime_una_copia_solo_en_su_posicion()
         p.Posicion("P4", 79)
         p.Pedir(p.Cuenta("Mesa 4"), "P4")
         Assert.Contains("Total: 130.50" & vbLf, p.Esperar("P4", "Mesa 4", 1))
+        p.Posicion("P12")
+        p.Pedir(p.Cuenta("Mesa 15"), "P12")
+        p.Esperar("P12", "Mesa 15")
+        ' A later bill marks the end of the previous one's copies.
+        p.Pedir(p.Cuenta("Mesa 16"), "P12")
+        p.Esperar("P12", "Mesa 16")
+        Assert.Single(p.Notas("P12", "Mesa 15"))
+    End Sub
+
+    <Fact>
+    Public Sub Bandera_2_imprime_el_nombre_comercial_solo_en_su_posicion()
+        p.Posicion("P13", 2)
+        p.Ejecutar("UPDATE PdvPos SET PdvPos_NomCom = 'Portal Express' WHERE PdvPos_Cve = 'P13'")
+        p.Pedir(p.Cuenta("Mesa 17"), "P13")
+        Assert.Contains("NomEmpCom: Portal Express" & vbLf, p.Esperar("P13", "Mesa 17"))
+        p.Posicion("P14")
+        p.Pedir(p.Cuenta("Mesa 18"), "P14")
+        Assert.Contains("NomEmpCom: El Portal" & vbLf, p.Esperar("P14", "Mesa 18"))
     End Sub
 
     <Fact>
