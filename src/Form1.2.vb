@@ -254,7 +254,7 @@ Partial Public Class Form1
             ' gives "D:\SierraDocs\Pdv\Bitacora_SvrCmd.log". Lines are appended.
             Dim FileError As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(Mid(CurDir(), 1, 2) + "\SierraDocs\Pdv\Bitacora_SvrCmd.log", True)
             ' Each line starts with the time, with the month abbreviation in capitals.
-            FileError.WriteLine(Format(Now(), "dd-MMM-yyyy  HH:mm:ss  ").ToUpper + strMsgLog, False)
+            FileError.WriteLine(Format(Now(), "dd-MMM-yyyy  HH:mm:ss  ").ToUpper + strMsgLog)
             FileError.Close()
         Catch ex As Exception
             'No hacemos nada aqui...

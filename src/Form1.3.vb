@@ -214,6 +214,8 @@ Partial Public Class Form1
                     End If
                 Next
             Catch ex As Exception
+                strMsgLog = "ERROR Imprimir_Notas - " & ex.Message.ToString
+                Grabar_ErrLog()
             Finally
                 cnnBDTab.Close() : cnnBDTab.Dispose()
                 cnnBDCta.Close() : cnnBDCta.Dispose()

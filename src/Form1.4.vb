@@ -76,12 +76,6 @@ Partial Public Class Form1
                     Calcular_Plus()
                     Leer_PropSugerida()
 
-                    If Mid(mVecPos, 7, 1) = "1" Then
-
-                        Asignar_PropinaSugerida()
-
-                    End If
-
                     Leer_Pagos()
 
                     Verificar_Dls()
@@ -266,6 +260,13 @@ Partial Public Class Form1
 
                     ' The balance due is the total less the payments summed by Calcular_Pagos.
                     mdecTotDeb = mdecTot - decPag
+
+                    ' The suggestions are figured once the balance due (flag 35) is known.
+                    If Mid(mVecPos, 7, 1) = "1" Then
+
+                        Asignar_PropinaSugerida()
+
+                    End If
 
                     decTotTot = mdecTot
 

@@ -172,7 +172,7 @@ Partial Public Class Form1
                     decPag = CDec(mXp)
                 End If
             Catch ex As Exception
-                decTotDsc = 0
+                decPag = 0
             End Try
         Catch ex As Exception
         Finally
@@ -271,7 +271,7 @@ Partial Public Class Form1
             strMsgLog = "ERROR Actualiza_datosCta - " & ex.Message.ToString
             Grabar_ErrLog()
         Finally
-            cmdDatos.Dispose()
+            If cmdDatos IsNot Nothing Then cmdDatos.Dispose()
             cnnBDCta.Close()
             cnnBDCta.Dispose()
         End Try
@@ -438,6 +438,7 @@ Partial Public Class Form1
         Dim bitmap As Object = barcodeWriter.Write(str)
         ' The image is written in PNG format under the .jpg name that Cargar_Imagen reads back.
         bitmap.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", ImageFormat.Png)
+        bitmap.Dispose()
     End Sub
 
     ''' <summary>
@@ -453,7 +454,9 @@ Partial Public Class Form1
         barcodeWriter.Format = ZXing.BarcodeFormat.QR_CODE
         barcodeWriter.Options.Height = 150
         barcodeWriter.Options.Width = 150
-        barcodeWriter.Write(str).Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBarW.jpg", ImageFormat.Png)
+        Dim bitmap As Bitmap = barcodeWriter.Write(str)
+        bitmap.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBarW.jpg", ImageFormat.Png)
+        bitmap.Dispose()
     End Sub
 
     ''' <summary>

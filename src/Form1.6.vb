@@ -217,9 +217,9 @@ Partial Public Class Form1
             strMsgLog = "ERROR Leer_Token - " & ex.Message.ToString
             Grabar_ErrLog()
         Finally
-            cmdTkn.Dispose()
+            If cmdTkn IsNot Nothing Then cmdTkn.Dispose()
             dapTkn.Dispose()
-            darTkn.Close()
+            If darTkn IsNot Nothing Then darTkn.Close()
             cnnBDTkn.Close()
             cnnBDTkn.Dispose()
         End Try
@@ -380,7 +380,7 @@ Partial Public Class Form1
         Finally
             cmdCta.Dispose()
             dapCta.Dispose()
-            darCta.Close()
+            If darCta IsNot Nothing Then darCta.Close()
         End Try
     End Sub
     ''' <summary>

@@ -75,9 +75,9 @@ Partial Public Class Form1
             strMsgLog = "ERROR Leer_DatGrl - " & ex.Message.ToString
             Grabar_ErrLog()
         Finally
-            cmdPdv.Dispose()
+            If cmdPdv IsNot Nothing Then cmdPdv.Dispose()
             dapPdv.Dispose()
-            darPdv.Close()
+            If darPdv IsNot Nothing Then darPdv.Close()
             cnnBDPdv.Close()
             cnnBDPdv.Dispose()
         End Try
@@ -432,7 +432,7 @@ Partial Public Class Form1
             strMsgLog = "ERROR ACtualiza_datos - " & ex.Message.ToString
             Grabar_ErrLog()
         Finally
-            cmdDatos.Dispose()
+            If cmdDatos IsNot Nothing Then cmdDatos.Dispose()
             cnnBDCta.Close()
             cnnBDCta.Dispose()
         End Try

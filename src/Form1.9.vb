@@ -13,7 +13,7 @@ Partial Public Class Form1
         codigoBarra.GenerateChecksum = True
         codigoBarra.CodeType = iTextSharp.text.pdf.Barcode.CODE128
 
-        ' Any failure, including a missing SybeDex\Pdv folder, is swallowed, so no image is
+        ' Any failure, including a missing SybeDex\Pdv folder, is logged, and no image is
         ' saved.
         Try
             Dim CodeBar As New Bitmap(codigoBarra.CreateDrawingImage(Color.Black, Color.WhiteSmoke))
@@ -32,8 +32,10 @@ Partial Public Class Form1
 
             End Try
             Crear_BarCode.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
+            Gra.Dispose() : Crear_BarCode.Dispose() : CodeBar.Dispose()
         Catch ex As Exception
-
+            strMsgLog = "ERROR Crear_CodigoDeBarra - " & ex.Message.ToString
+            Grabar_ErrLog()
         End Try
 
     End Sub

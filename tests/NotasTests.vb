@@ -106,6 +106,27 @@ Public Class NotasTests
         Assert.Contains("ades=20%  Excelente | atot=25.00", nota)
         Assert.Contains("ades=Propina  _______________", nota)
         Assert.Contains("ades=Firma  __________________________________", nota)
+        ' Flag 35 figures them on this bill's balance due, 60.00.
+        p.Posicion("P15", 7, 35)
+        Dim ptr As Integer = p.Cuenta("Mesa 19")
+        p.Ejecutar("UPDATE PdvPag SET PdvPag_Imp = 70.5, PdvPag_Ext = 70.5 WHERE PdvPag_Ptr = @p0 AND PdvPag_Plu = '91101'", ptr)
+        p.Pedir(ptr, "P15")
+        nota = p.Esperar("P15", "Mesa 19")
+        Assert.Contains("Saldo: 60.00" & vbLf, nota)
+        Assert.Contains("ades=10%  Bueno | atot=6.00", nota)
+    End Sub
+
+    <Fact>
+    Public Sub Error_de_una_solicitud_queda_en_la_bitacora()
+        ' A pending token with no code fails the QR code of flag 23.
+        File.Delete(p.Bitacora)
+        p.Posicion("P16", 22, 23)
+        p.Ejecutar("INSERT INTO PdvTkn (PdvTkn_Cta, PdvTkn_ImpGen, PdvTkn_Can, PdvTkn_Sta) VALUES ('Mesa 20', 130.5, 1, '0')")
+        p.Pedir(p.Cuenta("Mesa 20"), "P16")
+        p.Posicion("P17")
+        p.Pedir(p.Cuenta("Mesa 21"), "P17")
+        p.Esperar("P17", "Mesa 21")
+        Assert.Contains("ERROR Imprimir_Notas - ", File.ReadAllText(p.Bitacora))
     End Sub
 
     <Fact>

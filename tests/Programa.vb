@@ -10,6 +10,8 @@ Public Class Programa
     Implements IDisposable
 
     Public ReadOnly Spool As String = Path.Combine(Path.GetTempPath(), "imppdv-" & Guid.NewGuid().ToString("N"))
+    ''' <summary>The program's error log, on the "drive" of its folder.</summary>
+    Public ReadOnly Bitacora As String
     Private ReadOnly cadena As String
     Private ReadOnly proceso As Process
 
@@ -21,6 +23,7 @@ Public Class Programa
         ' The program reads its employees once, at start.
         Ejecutar("INSERT INTO PdvEmp VALUES ('E59', 'Luis Perez', 'Luis', @p0)", Vector(53, 59))
         Dim carpeta As String = Path.GetDirectoryName(exe)
+        Bitacora = Path.Combine(carpeta.Substring(0, 2), "SierraDocs", "Pdv", "Bitacora_SvrCmd.log")
         Dim inicio As New ProcessStartInfo("mono", "ImpPdv.exe") With {.WorkingDirectory = carpeta, .UseShellExecute = False}
         inicio.EnvironmentVariables("IMPPDV_SPOOL") = Spool
         inicio.EnvironmentVariables("MONO_IOMAP") = "all"
