@@ -233,7 +233,7 @@ Partial Public Class Form1
         End Try
 
         decTotPag = 0
-        For intI = 0 To Me.davCdx2.Count - 1
+        For intI = 0 To davCdx2.Count - 1
             Try
                 strPluX = CStr(davCdx2(intI).Item("aPlu"))
             Catch ex As Exception
@@ -327,7 +327,7 @@ Partial Public Class Form1
             decTotCla(intI) = 0
         Next
         ' Sacar Totales por superdepartamentos
-        For intI = 0 To Me.davCdx.Count - 1
+        For intI = 0 To davCdx.Count - 1
             Try
                 strVodX = CStr(davCdx(intI).Item("aVod"))
             Catch ex As Exception

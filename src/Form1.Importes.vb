@@ -409,9 +409,8 @@ Partial Public Class Form1
             ' already have been written by Crear_QrImage.
             fs = New FileStream(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", FileMode.Open)
             br = New BinaryReader(fs)
-            Dim b(fs.Length) As [Byte]
             ' A file over Int32.MaxValue bytes fails here, and the failure is logged.
-            b = br.ReadBytes(Convert.ToInt32(fs.Length))
+            Dim b As Byte() = br.ReadBytes(Convert.ToInt32(fs.Length))
             dr1("aCodBar") = b
         Catch ex As Exception
             strMsgLog = "ERROR Cargar_Imagen2 - " & ex.Message.ToString
@@ -435,7 +434,7 @@ Partial Public Class Form1
         barcodeWriter.Options.Height = 150
         barcodeWriter.Options.Width = 150
 
-        Dim bitmap As Object = barcodeWriter.Write(str)
+        Dim bitmap As Bitmap = barcodeWriter.Write(str)
         ' The image is written in PNG format under the .jpg name that Cargar_Imagen reads back.
         bitmap.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", ImageFormat.Png)
         bitmap.Dispose()

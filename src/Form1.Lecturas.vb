@@ -10,8 +10,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Sub Exhibir_CdxConsolidado()
-        ' The literal 1 converts to True, so Case n is the branch taken when mBolNotAsig is True.
-        Dim n As Boolean = 1
         davCdx5 = davCdx
         ' Val returns 0 for a non-numeric mNot, so an unreadable note count falls through to the
         ' single-note query.
@@ -23,7 +21,7 @@ Partial Public Class Form1
                     "'-' AS aCan2 " & _
                     "FROM  vwCdx GROUP BY aPtr, aPlu, aVod, aUni, aVecPlu, aNot " & _
                     "HAVING aPtr = " & PreparaStr(mPtr) & " AND aVod = " & PreparaStr(".")
-                Case n
+                Case True
                     strCdx3 = "SELECT aPtr AS aPtr, aPlu AS aPlu, '-' AS aNomL, aVod AS aVod, SUM(aCan) AS aCan, " & _
                     "SUM(aSub) AS aExt, aUni AS aUni, aVecPlu as aVecPlu, aNot as aNot, " & _
                     "'-' AS aCan2 " & _
@@ -44,7 +42,7 @@ Partial Public Class Form1
         ' 0. Rows with 120.50, null and 35 give 155.50.
         If Val(mNot) > 1 AndAlso mBolNotAsig Then
             mdecSub = 0
-            For Me.intI = 0 To davCdx3.Count - 1
+            For intI = 0 To davCdx3.Count - 1
                 Try
                     decSub = davCdx3(intI)("aExt")
                 Catch ex As Exception
@@ -53,7 +51,7 @@ Partial Public Class Form1
                 mdecSub = mdecSub + decSub
             Next
         End If
-        For Me.intI = 0 To davCdx3.Count - 1
+        For intI = 0 To davCdx3.Count - 1
             strPluX = davCdx3(intI)("aPlu")
             Leer_NomPlu()
             ' Position 22 of the item vector set to "1" selects the short name. An item missing
@@ -106,7 +104,7 @@ Partial Public Class Form1
         strNomCX = ""
         strVecPlu = StrDup(200, "0")
         bolExistePlu = False
-        For Me.intCat = 0 To davCat.Count - 1
+        For intCat = 0 To davCat.Count - 1
             If strPluX = davCat(intCat)("aCve") Then
                 Try
                     strNomLX = davCat(intCat)("aNomL").ToString.TrimEnd
@@ -227,12 +225,12 @@ Partial Public Class Form1
     Private Sub Reasignacion_Vista()
 
         Leer_vwNot()
-        For Me.intT = 0 To davCdx.Count - 1
+        For intT = 0 To davCdx.Count - 1
             Asignar_davCdxT()
         Next
         Inicializar_VistaNota()
 
-        For Me.intT = 0 To davCdxT.Count - 1
+        For intT = 0 To davCdxT.Count - 1
             ' Each row of davCdxT is copied field by field into a new davCdx row. A row that fails
             ' is logged, and the remaining rows are still copied.
             Try
@@ -290,7 +288,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub Verifica_CantUno()
         If Mid(mVecPos, 78, 1) = "1" Then
-            For Me.intI = 0 To davCdx.Count - 1
+            For intI = 0 To davCdx.Count - 1
                 If davCdx(intI)("aCan") = 1 Then
                     davCdx(intI)("aCan") = 0
                 End If
@@ -389,7 +387,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub Leer_Emp()
         mNomEmpC = ""
-        For Me.intEmp = 0 To davEmp.Count - 1
+        For intEmp = 0 To davEmp.Count - 1
             If mEmp = davEmp(intEmp)("aCve") Then
                 Try
                     mNomEmpL = davEmp(intEmp)("aNomL").Trim
@@ -430,7 +428,7 @@ Partial Public Class Form1
             dapNot.Dispose()
         End Try
         mdecPlus = 0
-        For Me.intI = 0 To davNot.Count - 1
+        For intI = 0 To davNot.Count - 1
             Try
                 mdecPlus = mdecPlus + davNot(intI)("aCan")
             Catch ex As Exception
