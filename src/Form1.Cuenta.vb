@@ -132,8 +132,7 @@ Partial Public Class Form1
                         ' mVecPos is a one-based flag string. Position 66 "1" selects English
                         ' labels and position 6 "1" adds the included-tip line. A flag past the
                         ' end reads as "" and counts as off.
-                        Dim mDefProp As String = Mid(mVecPos, 66, 1)
-                        If mDefProp = "1" Then
+                        If Mid(mVecPos, 66, 1) = "1" Then
                             mTitPro = "Tip"
                         Else
                             mTitPro = "Propina"

@@ -105,9 +105,7 @@ Partial Public Class Form1
             Try
                 dr2 = davPro.AddNew
                 dr2.BeginEdit()
-                Dim strImpuesto As String
-                strImpuesto = Mid(mVecPos, 66, 1)
-                If strImpuesto = "1" Then
+                If Mid(mVecPos, 66, 1) = "1" Then
                     dr2("aNomL") = "Tip"
                 Else
                     dr2("aNomL") = "Propina"
@@ -493,9 +491,7 @@ Partial Public Class Form1
 
     Private Sub Cargar_Iva()
         Carga_VistaIva()
-        Dim strTipoImpuesto As String
-        strTipoImpuesto = Mid(mVecPos, 66, 1)
-        If strTipoImpuesto = "1" Then
+        If Mid(mVecPos, 66, 1) = "1" Then
             strDes = "TAX"
         Else
             strDes = "IVA"

@@ -47,7 +47,6 @@ Partial Public Class Form1
                     mdecSub = decTotTot - mdecIva
 
                     decTotCta = decTotTot
-                    Dim strTipTit As String
 
                     ' With no tip, the tip title and percentage are cleared so the bill prints no
                     ' tip heading.
@@ -59,9 +58,7 @@ Partial Public Class Form1
 
                     Else
 
-                        strTipTit = Mid(mVecPos, 66, 1)
-
-                        If strTipTit = "1" Then
+                        If Mid(mVecPos, 66, 1) = "1" Then
 
                             mTitPro = "Tip"
 
@@ -119,8 +116,7 @@ Partial Public Class Form1
                     End If
 
                     If mFir = 1 Then
-                        Dim strTipProp As String = Mid(mVecPos, 66, 1)
-                        Select Case strTipProp
+                        Select Case Mid(mVecPos, 66, 1)
 
                             Case "1"
 
