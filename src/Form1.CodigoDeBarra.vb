@@ -18,9 +18,9 @@ Partial Public Class Form1
         Try
             Dim CodeBar As New Bitmap(codigoBarra.CreateDrawingImage(Color.Black, Color.WhiteSmoke))
             Dim Gra As Graphics
-            Dim Crear_BarCode As System.Drawing.Image
-            Crear_BarCode = New Bitmap(CodeBar.Width, CodeBar.Height)
-            Gra = Graphics.FromImage(Crear_BarCode)
+            Dim imgCodBarra As System.Drawing.Image
+            imgCodBarra = New Bitmap(CodeBar.Width, CodeBar.Height)
+            Gra = Graphics.FromImage(imgCodBarra)
             Gra.FillRectangle(New SolidBrush(Color.White), 0, 0, CodeBar.Width, CodeBar.Height)
             Gra.DrawImage(CodeBar, 0, 0)
 
@@ -31,8 +31,8 @@ Partial Public Class Form1
             Catch ex As Exception
 
             End Try
-            Crear_BarCode.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
-            Gra.Dispose() : Crear_BarCode.Dispose() : CodeBar.Dispose()
+            imgCodBarra.Save(Mid(CurDir(), 1, 2) & "\SybeDex\Pdv\CodBar.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
+            Gra.Dispose() : imgCodBarra.Dispose() : CodeBar.Dispose()
         Catch ex As Exception
             strMsgLog = "ERROR Crear_CodigoDeBarra - " & ex.Message.ToString
             Grabar_ErrLog()

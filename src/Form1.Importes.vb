@@ -27,8 +27,8 @@ Partial Public Class Form1
         ' Open is outside the Try, so a failure here reaches the caller.
         cnnBDSum.Open()
         Try
-            Dim mXde As Object
-            Dim mXpo As Object
+            Dim objSumDsc As Object
+            Dim objSumPro As Object
             strPtrA = mPtr
             ' Both sums query under strPtrOri, and mPtr is given back its previous value once they
             ' finish.
@@ -43,11 +43,11 @@ Partial Public Class Form1
             Try
                 ' SUM over no rows returns NULL, which becomes 0, and a failed query also yields
                 ' 0.
-                mXde = cmdSum.ExecuteScalar()
-                If IsDBNull(mXde) Then
+                objSumDsc = cmdSum.ExecuteScalar()
+                If IsDBNull(objSumDsc) Then
                     decTotDsc = 0
                 Else
-                    decTotDsc = CDec(mXde)
+                    decTotDsc = CDec(objSumDsc)
                 End If
             Catch ex As Exception
                 decTotDsc = 0
@@ -58,11 +58,11 @@ Partial Public Class Form1
             & " AND aNota = " & PreparaStr(mNumNota)
             cmdSum = New SqlCommand(strSum, cnnBDSum)
             Try
-                mXpo = cmdSum.ExecuteScalar()
-                If IsDBNull(mXpo) Then
+                objSumPro = cmdSum.ExecuteScalar()
+                If IsDBNull(objSumPro) Then
                     mdecPro = 0
                 Else
-                    mdecPro = CDec(mXpo)
+                    mdecPro = CDec(objSumPro)
                 End If
             Catch ex As Exception
                 mdecPro = 0
@@ -160,14 +160,14 @@ Partial Public Class Form1
             & " AND aNota = " & PreparaStr(mNumNota)
             cmdSum = New SqlCommand(strSum, cnnBDSum)
             Try
-                Dim mXp As Object
-                mXp = cmdSum.ExecuteScalar()
-                If IsDBNull(mXp) Then
+                Dim objSumPag As Object
+                objSumPag = cmdSum.ExecuteScalar()
+                If IsDBNull(objSumPag) Then
                     decPag = 0
                     ' Exit Sub still runs Finally, so the connection is closed.
                     Exit Sub
                 Else
-                    decPag = CDec(mXp)
+                    decPag = CDec(objSumPag)
                 End If
             Catch ex As Exception
                 decPag = 0

@@ -380,15 +380,15 @@ Partial Public Class Form1
                     Crear_QrImageW(mCodBarW)
 
                     Carga_CodBarW()
-                    Dim frmImp_ImpNotaDebes As New frmImp_ImpNotaDebe
-                    frmImp_ImpNotaDebes.ShowDialog()
-                    frmImp_ImpNotaDebes.Dispose()
+                    Dim frmNota As New frmImp_ImpNotaDebe
+                    frmNota.ShowDialog()
+                    frmNota.Dispose()
                     ' The second dialog prints a copy from the same data as the first.
                     If bolDupDeb Then
 
-                        Dim frmImp_ImpNotaDebetw As New frmImp_ImpNotaDebe
-                        frmImp_ImpNotaDebetw.ShowDialog()
-                        frmImp_ImpNotaDebetw.Dispose()
+                        Dim frmCopia As New frmImp_ImpNotaDebe
+                        frmCopia.ShowDialog()
+                        frmCopia.Dispose()
 
                     End If
 
