@@ -11,10 +11,6 @@ Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
-#Region "Variables"
-#Region "Variables Base de Datos"
-#End Region
-#End Region
     '====================================================================================================
     Private Sub Leer_DatGrl()
         ' The globals are cleared first, so a missing row or a failed read leaves them empty

@@ -15,12 +15,6 @@ Imports System.Math
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    ' Recuperación del vector de plu
-
-    ' Importe en texto
-
-    ' Imagen del código de barras
-
     Private Sub Calcular_DscProp()
         ' Calcula el Descuento Proporcional y la Propina del Ticket
         cnnBDSum.ConnectionString = modstrcnnBDPdv

@@ -1,14 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'DEFINICION DE VARIABLES ABSOLUTAS
-
-    'NOTAS PENDIENTES (VISTA VISUAL)
-
-    'Programador de Impresiones
-
-    'AUX
-
     'REGRESO DE VISTA TEMPORAL A VISTA DEFINITIVA (TRANSFOMACION)
     Private Sub Reasignar_Cdx()
         Inicializar_VistaNota()
